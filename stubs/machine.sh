@@ -21,13 +21,13 @@ if [ "$1" = stop ]; then
   exit 0
 fi
 m=$(realpath -m "$1") port=$2 variant=${3:-plain}
-here=$(dirname "$(realpath "$0")")
+sqlserver="$(dirname "$(realpath "$0")")/SqlServer/bin/Debug/net48/SqlServer.exe" # the SQL Server stand-in
 name=COSSNET$port sid=$(cat /proc/sys/kernel/random/uuid)
 downloads="$m/www/http:/updates.example/downloads" # http.server takes the proxied URL as the path
 rm -rf "$m"
 mkdir -p "$m/coss/Upgrade" "$m/coss/Install/Logs" "$m/registry" "$downloads"
 echo "$port" > "$m/coss/port.txt"
-[ "$variant" = nodownload ] || cp "$here/SqlServer/bin/Debug/net48/SqlServer.exe" "$downloads/SQLEXPR2014SP1_x86_ENU.exe"
+[ "$variant" = nodownload ] || cp "$sqlserver" "$downloads/SQLEXPR2014SP1_x86_ENU.exe"
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$m/registry"
 
 # KEY NAME VALUE...: string values of an HKLM key, written as Mono keeps them
@@ -48,7 +48,7 @@ else
   setup="$m/pf/Microsoft SQL Server/100/Setup Bootstrap/SQLServer2008R2/Setup.exe"
   [ "$variant" = 2014 ] && setup="$downloads/SQLEXPR2014SP1_x86_ENU.exe"
   mkdir -p "$(dirname "$setup")"
-  cp -n "$here/SqlServer/bin/Debug/net48/SqlServer.exe" "$setup"
+  cp -n "$sqlserver" "$setup"
   env "ProgramFiles(x86)=$m/pf" mono "$setup" /Q /ACTION=Install /INSTANCENAME="$name" > "$m/setup.out" 2>&1
   root=$(grep -A1 '"SQLDataRoot"' "$m"/registry/LocalMachine/software/wow6432node/microsoft/microsoft\ sql\ server/mssql*."${name,,}"/setup/values.xml | sed -n 's/^type="string">\(.*\)<\/value>/\1/p')
   data="$root\Data"
@@ -58,7 +58,8 @@ else
     sed -i 's/sqlservr\.exe/secservr.exe/' "$m/registry/LocalMachine/system/currentcontrolset/services/mssql\$${name,,}/values.xml"
   fi
 fi
-printf 'USER\t%s\t%s\n' "$name" "$sid" > "${data//\\//}/$name.mdf"
-echo "log of $name" > "${data//\\//}/${name}_log.ldf"
-[ "$variant" = detached ] && cp "$here/SqlServer/bin/Debug/net48/SqlServer.exe" "$m/coss/secservr.exe"
+data=${data//\\//}
+printf 'USER\t%s\t%s\n' "$name" "$sid" > "$data/$name.mdf"
+echo "log of $name" > "$data/${name}_log.ldf"
+[ "$variant" = detached ] && cp "$sqlserver" "$m/coss/secservr.exe"
 exit 0

@@ -67,11 +67,11 @@ Public Class UpdateFormResponsive
        ) As Integer
 
     Declare Function N_SETKEY Lib "sectools.dll" Alias "_N_SETKEY@8" (ByVal cKey As String, _
-      ByVal nAttributes As Long) As Integer
+      ByVal nAttributes As Integer) As Integer
     Declare Function N_ENCODEFILE Lib "sectools.dll" (ByVal cSource As String, ByVal cTarget As String, _
-       ByVal nKeyNumber As Long) As Integer
+       ByVal nKeyNumber As Integer) As Integer
     Declare Function N_DECODEFILE Lib "sectools.dll" (ByVal cSource As String, ByVal cTarget As String, _
-       ByVal nKeyNumber As Long) As Integer
+       ByVal nKeyNumber As Integer) As Integer
 #End Region
 
     Public Sub BeginUpdate()

@@ -9,7 +9,7 @@
 static char *keys[MAX_KEYS];
 
 /* Mono maps the Windows export "_N_SETKEY@8" onto this name (the program's App.config). */
-int N_SETKEY(const char *key, long long attributes)
+int N_SETKEY(const char *key, int attributes)
 {
     int number;
 
@@ -23,7 +23,7 @@ int N_SETKEY(const char *key, long long attributes)
     return 0;
 }
 
-static int code_file(const char *source, const char *target, long long number)
+static int code_file(const char *source, const char *target, int number)
 {
     char *source_path, *target_path;
     unsigned char *data;
@@ -64,12 +64,12 @@ static int code_file(const char *source, const char *target, long long number)
     return result;
 }
 
-int N_ENCODEFILE(const char *source, const char *target, long long number)
+int N_ENCODEFILE(const char *source, const char *target, int number)
 {
     return code_file(source, target, number);
 }
 
-int N_DECODEFILE(const char *source, const char *target, long long number)
+int N_DECODEFILE(const char *source, const char *target, int number)
 {
     return code_file(source, target, number);
 }

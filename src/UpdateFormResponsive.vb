@@ -192,6 +192,11 @@ Public Class UpdateFormResponsive
 
                         uninstallProcess.WaitForExit()
                         g_intReturnValue = uninstallProcess.ExitCode
+                        If g_intReturnValue <> 0 Then
+                            WriteLog(g_strLogFile, "SQL Uninstall Failed, exit code: " & g_intReturnValue, True)
+                            MessageBox.Show("SQL Uninstall Failed, exit code: " & g_intReturnValue, "SQL2014Upgrade")
+                            Environment.Exit(1)
+                        End If
 
                         System.IO.Directory.Delete(g_strProgramDir & g_strSQLInstanceName, True)
 

@@ -7,7 +7,8 @@
 #   machine.sh DIR PORT [VARIANT]   VARIANT: plain (2008 R2, the default), encrypted (NetLib), detached
 #                                   (no instance, the database files in the support folder), noinstance,
 #                                   2014, nokey (no COSS install key), random (random password encryption),
-#                                   nodownload (nothing to download)
+#                                   nodownload (nothing to download), uninstallfails (encrypted, the old
+#                                   instance's setup failing)
 #   machine.sh stop DIR             ends the services that run on the machine, by their process ids
 set -eu
 if [ "$1" = stop ]; then
@@ -29,6 +30,7 @@ mkdir -p "$m/coss/Upgrade" "$m/coss/Install/Logs" "$m/registry" "$downloads"
 echo "$port" > "$m/coss/port.txt"
 [ "$variant" = nodownload ] || cp "$sqlserver" "$downloads/SQLEXPR2014SP1_x86_ENU.exe"
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$m/registry"
+[ "$variant" = uninstallfails ] && variant=encrypted failing=1
 
 # KEY NAME VALUE...: string values of an HKLM key, written as Mono keeps them
 key() {
@@ -50,6 +52,7 @@ else
   mkdir -p "$(dirname "$setup")"
   cp -n "$sqlserver" "$setup"
   env "ProgramFiles(x86)=$m/pf" mono "$setup" /Q /ACTION=Install /INSTANCENAME="$name" > "$m/setup.out" 2>&1
+  [ -n "${failing:-}" ] && printf '#!/bin/sh\nexit 1\n' > "$setup" && chmod +x "$setup"
   root=$(grep -A1 '"SQLDataRoot"' "$m"/registry/LocalMachine/software/wow6432node/microsoft/microsoft\ sql\ server/mssql*."${name,,}"/setup/values.xml | sed -n 's/^type="string">\(.*\)<\/value>/\1/p')
   data="$root\Data"
   printf 'DATABASE\t%s\t%s\t%s\nLOGIN\t%s\t%s\n' "$name" "$data\\$name.mdf" "$data\\${name}_log.ldf" "$name" "$sid" > "${data//\\//}/catalog.txt"

@@ -91,6 +91,14 @@ Public Class EncryptedUpgradeTests
         AssertAttached(run.InstanceDir("MSSQL12"))
     End Sub
 
+    <Fact>
+    Public Sub FailedUninstallStopsAndKeepsTheOldInstance()
+        Dim run As New MachineRun("uninstallfails")
+        Assert.Contains("message: SQL Uninstall Failed, exit code: 1", run.Output)
+        Assert.True(Directory.Exists(run.InstanceDir("MSSQL10_50")))
+        Assert.Equal(1, run.ExitCode)
+    End Sub
+
     ' The engine's catalog holds the database from the instance's Data folder and its new login, and the
     ' database's user is mapped to that login's SID.
     Private Sub AssertAttached(ByVal instance As String)

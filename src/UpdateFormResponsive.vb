@@ -358,12 +358,20 @@ Public Class UpdateFormResponsive
             strSql = "CREATE DATABASE " & QuoteSqlName(g_strDatabaseName) & " ON ( FILENAME = N'" & QuoteSqlText(p_strMDF) & "' ), ( FILENAME = N'" & QuoteSqlText(p_strLDF) & "' ) FOR ATTACH"
             UpdateLog("SQL to run: " & strSql)
             command.CommandText = strSql
-            command.ExecuteNonQuery()
+            Try
+                command.ExecuteNonQuery()
+            Catch ex As Exception When InStr(ex.Message.ToString(), "already exists") > 0
+                WriteLog(g_strLogFile, "Response: " & ex.Message.ToString(), True)
+            End Try
 
             strSql = "CREATE LOGIN " & QuoteSqlName(g_strDatabaseName) & " WITH PASSWORD = '" & QuoteSqlText("LOGIN_PASSWORD_PLACEHOLDER" & g_strPort) & "'"
             WriteLog(g_strLogFile, "CREATE LOGIN " & g_strDatabaseName, True)
             command.CommandText = strSql
-            command.ExecuteNonQuery()
+            Try
+                command.ExecuteNonQuery()
+            Catch ex As Exception When InStr(ex.Message.ToString(), "already exists") > 0
+                WriteLog(g_strLogFile, "Response: " & ex.Message.ToString(), True)
+            End Try
 
             strSql = "USE " & QuoteSqlName(g_strDatabaseName)
             command.CommandText = strSql

@@ -8,7 +8,8 @@
 #                                   (no instance, the database files in the support folder), noinstance,
 #                                   2014, nokey (no COSS install key), random (random password encryption),
 #                                   nodownload (nothing to download), uninstallfails (encrypted, the old
-#                                   instance's setup failing)
+#                                   instance's setup failing), login (detached, an earlier SQL 2014 master
+#                                   left holding the login)
 #   machine.sh stop DIR             ends the services that run on the machine, by their process ids
 set -eu
 if [ "$1" = stop ]; then
@@ -31,6 +32,11 @@ echo "$port" > "$m/coss/port.txt"
 [ "$variant" = nodownload ] || cp "$sqlserver" "$downloads/SQLEXPR2014SP1_x86_ENU.exe"
 export MONO_IOMAP=all MONO_REGISTRY_PATH="$m/registry"
 [ "$variant" = uninstallfails ] && variant=encrypted failing=1
+if [ "$variant" = login ]; then
+  variant=detached
+  mkdir -p "$m/pf/Microsoft SQL Server/MSSQL12.$name/MSSQL/Data"
+  printf 'LOGIN\t%s\t%s\n' "$name" "$(cat /proc/sys/kernel/random/uuid)" > "$m/pf/Microsoft SQL Server/MSSQL12.$name/MSSQL/Data/catalog.txt"
+fi
 
 # KEY NAME VALUE...: string values of an HKLM key, written as Mono keeps them
 key() {

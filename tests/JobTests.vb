@@ -99,6 +99,14 @@ Public Class EncryptedUpgradeTests
         Assert.Equal(1, run.ExitCode)
     End Sub
 
+    <Fact>
+    Public Sub ExistingLoginIsLoggedAndStillMapped()
+        Dim run As New MachineRun("login")
+        Assert.Equal(0, run.ExitCode)
+        Assert.Contains("already exists", run.Log())
+        AssertAttached(run.InstanceDir("MSSQL12"))
+    End Sub
+
     ' The engine's catalog holds the database from the instance's Data folder and its new login, and the
     ' database's user is mapped to that login's SID.
     Private Sub AssertAttached(ByVal instance As String)

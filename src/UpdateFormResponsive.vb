@@ -328,23 +328,24 @@ Public Class UpdateFormResponsive
         sqlconn = New SqlConnection
         sqlconn.ConnectionString = strConnect
         sqlconn.Open()
+        Try
+            Dim strSql As String = "alter database " & QuoteSqlName(g_strDatabaseName) & " SET SINGLE_USER WITH ROLLBACK IMMEDIATE"
+            command.CommandText = strSql
+            command.Connection = sqlconn
+            command.ExecuteNonQuery()
 
-        Dim strSql As String = "alter database " & QuoteSqlName(g_strDatabaseName) & " SET SINGLE_USER WITH ROLLBACK IMMEDIATE"
-        command.CommandText = strSql
-        command.Connection = sqlconn
-        command.ExecuteNonQuery()
-
-        strSql = "sp_detach_db '" & QuoteSqlText(g_strDatabaseName) & "', 'true'"
-        command.CommandText = strSql
-        command.Connection = sqlconn
-        command.ExecuteNonQuery()
-
-        sqlconn.Close()
+            strSql = "sp_detach_db '" & QuoteSqlText(g_strDatabaseName) & "', 'true'"
+            command.CommandText = strSql
+            command.Connection = sqlconn
+            command.ExecuteNonQuery()
+        Finally
+            sqlconn.Close()
+        End Try
     End Sub
 
     Private Sub Attach_Database(ByVal p_strMDF As String, ByVal p_strLDF As String)
         Dim command As SqlCommand
-        Dim sqlconn As SqlConnection
+        Dim sqlconn As SqlConnection = Nothing
         Dim strConnect As String
         Dim strSql As String
         Try
@@ -381,14 +382,14 @@ Public Class UpdateFormResponsive
             WriteLog(g_strLogFile, "ALTER USER " & g_strDatabaseName, True)
             command.CommandText = strSql
             command.ExecuteNonQuery()
-
-            sqlconn.Close()
         Catch ex As Exception
             If InStr(ex.Message.ToString(), "already exists") > 0 Then
                 WriteLog(g_strLogFile, "Response: " & ex.Message.ToString(), True)
             Else
                 Throw New System.Exception("ERROR: " & ex.Message.ToString())
             End If
+        Finally
+            If sqlconn IsNot Nothing Then sqlconn.Close()
         End Try
     End Sub
 

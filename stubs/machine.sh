@@ -34,8 +34,9 @@ export MONO_IOMAP=all MONO_REGISTRY_PATH="$m/registry"
 [ "$variant" = uninstallfails ] && variant=encrypted failing=1
 if [ "$variant" = login ]; then
   variant=detached
-  mkdir -p "$m/pf/Microsoft SQL Server/MSSQL12.$name/MSSQL/Data"
-  printf 'LOGIN\t%s\t%s\n' "$name" "$(cat /proc/sys/kernel/random/uuid)" > "$m/pf/Microsoft SQL Server/MSSQL12.$name/MSSQL/Data/catalog.txt"
+  leftover="$m/pf/Microsoft SQL Server/MSSQL12.$name/MSSQL/Data" # an earlier try's SQL 2014 master
+  mkdir -p "$leftover"
+  printf 'LOGIN\t%s\t%s\n' "$name" "$(cat /proc/sys/kernel/random/uuid)" > "$leftover/catalog.txt"
 fi
 
 # KEY NAME VALUE...: string values of an HKLM key, written as Mono keeps them

@@ -99,7 +99,7 @@ Public Class UpdateFormResponsive
             End Try
 
             g_strDatabaseName = "COSSNET" & g_strPort
-            regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(Convert.ToString(Convert.ToString("Software\") & g_strWow6432Node & "COSS\Install\") & g_strPort, False)
+            regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\" & g_strWow6432Node & "COSS\Install\" & g_strPort, False)
             If regKey Is Nothing Then
                 MessageBox.Show("Failed to determine install location!", "SQL2014Upgrade", MessageBoxButtons.OK)
                 Environment.Exit(1)
@@ -314,8 +314,8 @@ Public Class UpdateFormResponsive
 
             Environment.Exit(0)
         Catch ex As Exception
-            WriteLog(g_strLogFile, "The SQL2014Upgrade program encountered the following error: " & ex.Message.ToString(), True)
-            MessageBox.Show("The SQL2014Upgrade program encountered the following error: " & ex.Message.ToString(), "SQL2014Upgrade")
+            WriteLog(g_strLogFile, "The SQL2014Upgrade program encountered the following error: " & ex.Message, True)
+            MessageBox.Show("The SQL2014Upgrade program encountered the following error: " & ex.Message, "SQL2014Upgrade")
             Environment.Exit(1)
         End Try
     End Sub
@@ -361,8 +361,8 @@ Public Class UpdateFormResponsive
             command.CommandText = strSql
             Try
                 command.ExecuteNonQuery()
-            Catch ex As Exception When InStr(ex.Message.ToString(), "already exists") > 0
-                WriteLog(g_strLogFile, "Response: " & ex.Message.ToString(), True)
+            Catch ex As Exception When InStr(ex.Message, "already exists") > 0
+                WriteLog(g_strLogFile, "Response: " & ex.Message, True)
             End Try
 
             strSql = "CREATE LOGIN " & QuoteSqlName(g_strDatabaseName) & " WITH PASSWORD = '" & QuoteSqlText("LOGIN_PASSWORD_PLACEHOLDER" & g_strPort) & "'"
@@ -370,8 +370,8 @@ Public Class UpdateFormResponsive
             command.CommandText = strSql
             Try
                 command.ExecuteNonQuery()
-            Catch ex As Exception When InStr(ex.Message.ToString(), "already exists") > 0
-                WriteLog(g_strLogFile, "Response: " & ex.Message.ToString(), True)
+            Catch ex As Exception When InStr(ex.Message, "already exists") > 0
+                WriteLog(g_strLogFile, "Response: " & ex.Message, True)
             End Try
 
             strSql = "USE " & QuoteSqlName(g_strDatabaseName)
@@ -383,10 +383,10 @@ Public Class UpdateFormResponsive
             command.CommandText = strSql
             command.ExecuteNonQuery()
         Catch ex As Exception
-            If InStr(ex.Message.ToString(), "already exists") > 0 Then
-                WriteLog(g_strLogFile, "Response: " & ex.Message.ToString(), True)
+            If InStr(ex.Message, "already exists") > 0 Then
+                WriteLog(g_strLogFile, "Response: " & ex.Message, True)
             Else
-                Throw New System.Exception("ERROR: " & ex.Message.ToString())
+                Throw New System.Exception("ERROR: " & ex.Message)
             End If
         Finally
             If sqlconn IsNot Nothing Then sqlconn.Close()
@@ -628,12 +628,11 @@ Public Class UpdateFormResponsive
                 End If
 
                 Dim objWriter = New System.IO.StreamWriter(objStream)
-                objWriter.Write(Convert.ToString(DateTime.Now.ToString() & " - ") + p_strText & vbNewLine)
+                objWriter.Write(DateTime.Now.ToString() & " - " & p_strText & vbNewLine)
                 objWriter.Close()
             End If
         Catch ex As Exception
-            Dim ERR As String = ex.Message
-            MessageBox.Show(ERR)
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 

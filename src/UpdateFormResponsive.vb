@@ -77,12 +77,10 @@ Public Class UpdateFormResponsive
     Public Sub BeginUpdate()
 
         Dim strExePath As String = String.Empty
-        Dim strSQLIni As String = String.Empty
         Dim strSupportDir As String = String.Empty
         Dim strProdID As String = String.Empty
         Dim strSQLIniPath As String = Environment.CurrentDirectory & "\SQL.INI"
         Dim regKey As Microsoft.Win32.RegistryKey = Nothing
-        Dim objReader As StreamReader
 
         Try
 
@@ -91,8 +89,7 @@ Public Class UpdateFormResponsive
             End If
 
             Try
-                objReader = New System.IO.StreamReader("..\port.txt")
-                Using objReader
+                Using objReader As New System.IO.StreamReader("..\port.txt")
                     g_strPort = objReader.ReadLine()
                 End Using
             Catch
@@ -403,7 +400,6 @@ Public Class UpdateFormResponsive
 
     Private Function Encrypt_Database()
         Dim strExePath As String = g_strSQLInstancePath & "\Binn\sqlservr.exe"
-        Dim strInstancePort As String = g_strPort
 
         Dim cExeParam As String = ""
         Dim nFlags As Integer = KM_PARAMSOK Or KM_ENCODENEW Or KM_AES Or KM_32 Or KM_NOCRC Or KM_MASTER
@@ -415,7 +411,6 @@ Public Class UpdateFormResponsive
         StopService("MSSQL$" & g_strDatabaseName)
 
         Try
-            Dim blnContinue As Boolean = True
             Dim prefixChar As String
 
             UpdateLog("Executing build3 to create profile...")

@@ -1,4 +1,4 @@
-' J1, J2 and J9: what the program refuses before an upgrade, each with its message box and, after OK, exit code 1.
+' What the program refuses before an upgrade, each with its message box and, after OK, exit code 1.
 Public Class RefusalTests
 
     <Fact>
@@ -25,7 +25,7 @@ Public Class RefusalTests
     End Sub
 End Class
 
-' J5, J6 and J9: the upgrade of an instance that NetLib does not encrypt.
+' The upgrade of an instance that NetLib does not encrypt.
 Public Class UpgradeTests
 
     <Fact>
@@ -56,7 +56,7 @@ Public Class UpgradeTests
     End Sub
 End Class
 
-' J7 and J8: the NetLib-encrypted database moved onto a newly installed, encrypted SQL 2014 instance.
+' The NetLib-encrypted database moved onto a newly installed, encrypted SQL 2014 instance.
 Public Class EncryptedUpgradeTests
 
     <Fact>
